@@ -182,7 +182,7 @@ Public Class WinSleeperAppcontext
         Timer1.Enabled = False
         ' With force set to False, Windows sends a suspend request to applications instead of
         ' suspending at once.
-        Dim tmp As Boolean = Application.SetSuspendState(PowerState.Suspend, False, False)
+        Dim tmp As Boolean = Application.SetSuspendState(wsoptions.standbymode, False, False)
     End Sub
     Private Sub FormSettings1_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles FormSettings1.FormClosed
 
