@@ -260,7 +260,8 @@ Public Class WinSleeperAppcontext
     End Sub
 
     ''' <summary>
-    ''' The settings window is closed and the hooks removed before the base ends the message loop.
+    ''' The settings window is closed, the hooks and the tray icon removed before the base ends the
+    ''' message loop.
     ''' </summary>
     Protected Overrides Sub ExitThreadCore()
         If Not FormSettings1 Is Nothing Then
@@ -269,6 +270,7 @@ Public Class WinSleeperAppcontext
 
         UnhookWindowsHookEx(hHookKeybord)
         UnhookWindowsHookEx(hHookMouse)
+        NotifyIcon1.Visible = False
 
         MyBase.ExitThreadCore()
     End Sub
