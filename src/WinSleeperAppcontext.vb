@@ -35,6 +35,8 @@ Public Class WinSleeperAppcontext
     ''' so the first input event finds it.
     ''' </summary>
     Private Shared myinstance As WinSleeperAppcontext
+    ' Set by "Deaktivieren" in the tray menu, so the settings window and waking keep the pause.
+    Private paused As Boolean
     Private hDesktop As IntPtr
     Private hShell As IntPtr
     Public Structure WinSleeperOptions
@@ -140,10 +142,12 @@ Public Class WinSleeperAppcontext
             CaptureInput(True)
             Timer1.Enabled = True
             NotifyIcon1.Icon = My.Resources.clock
+            paused = False
         Else
             CaptureInput(False)
             Timer1.Enabled = False
             NotifyIcon1.Icon = My.Resources.clock2
+            paused = True
         End If
     End Sub
     Private Sub NotfiyIcon1_Click(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles NotifyIcon1.MouseDoubleClick
@@ -195,6 +199,8 @@ Public Class WinSleeperAppcontext
             My.Settings.notinfullscreen = wsoptions.notinfullscreen
             My.Settings.Save()
             ResetTimer()
+            ' While paused the new timeout waits for "Aktivieren".
+            Timer1.Enabled = Not paused
         End If
         ' Cleared so ShowForm creates a new settings window next time.
         FormSettings1 = Nothing
@@ -205,6 +211,7 @@ Public Class WinSleeperAppcontext
 
     End Sub
     Private Sub FormMsg1_SuspendEnd() Handles FormMsg1.SuspendEnd
+        If paused Then Exit Sub
         CaptureInput(True)
         ResetTimer()
     End Sub

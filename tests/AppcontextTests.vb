@@ -114,6 +114,13 @@ Public Class AppcontextTests
         Assert.Equal({0, 0}, Hooks())
         Assert.False(Timer.Enabled)
         Assert.Equal(WinSleeper.My.Resources.clock2.ToBitmap.GetPixel(8, 8), icon.Icon.ToBitmap.GetPixel(8, 8))
+        ' The pause outlasts OK in the settings and waking from sleep.
+        Raise("MenuItem1_Click")
+        Field(Field(context, "_FormSettings1"), "_Button1").PerformClick()
+        Dim window As FormMsg = Field(context, "_FormMsg1")
+        Invoke(window, "WndProc", Message.Create(window.Handle, &H218, New IntPtr(&H12), IntPtr.Zero))
+        Assert.Equal({0, 0}, Hooks())
+        Assert.False(Timer.Enabled)
         Raise("ContextMenu1_Show")
         Assert.Equal("Aktivieren", item.Text)
         Raise("MenuItem3_Click")
