@@ -181,12 +181,16 @@ Public Class WinSleeperAppcontext
         End If
 
         ' Hooks and timer are stopped before suspending. The SuspendEnd handler re-installs the
-        ' hooks and restarts the countdown.
+        ' hooks and restarts the countdown, or this handler does when the request fails.
         CaptureInput(False)
         Timer1.Enabled = False
         ' With force set to False, Windows sends a suspend request to applications instead of
         ' suspending at once.
         Dim tmp As Boolean = Application.SetSuspendState(wsoptions.standbymode, False, False)
+        If Not tmp Then
+            CaptureInput(True)
+            ResetTimer()
+        End If
     End Sub
     Private Sub FormSettings1_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles FormSettings1.FormClosed
 

@@ -51,11 +51,14 @@ Public Class AppcontextTests
         Assert.Equal(7 * 60000, Timer.Interval)
     End Sub
 
-    <Fact> Public Sub IdleTickRemovesHooksAndStopsTimer()
+    <Fact> Public Sub IdleTickRemovesHooksAndRestartsWhenSleepFails()
         context = New WinSleeperAppcontext
+        Dim callback As Callback = Field(context, "callbackKeyboard")
         Raise("Timer1_Tick")
-        Assert.Equal({0, 0}, Hooks())
-        Assert.False(Timer.Enabled)
+        ' Mono's SetSuspendState fails, so the hooks are set anew and the countdown runs again.
+        Assert.NotSame(callback, Field(context, "callbackKeyboard"))
+        Assert.DoesNotContain(0, Hooks())
+        Assert.True(Timer.Enabled)
     End Sub
 
     <Fact> Public Sub InputRestoresFullTimeout()
@@ -84,7 +87,7 @@ Public Class AppcontextTests
         settings.processes = "keinprogramm"
         context = New WinSleeperAppcontext
         Raise("Timer1_Tick")
-        Assert.Equal({0, 0}, Hooks())
+        Assert.NotEqual(10000, Timer.Interval)
     End Sub
 
     <Fact> Public Sub FullScreenWindowPostponesSleep()
@@ -100,7 +103,7 @@ Public Class AppcontextTests
             window.Size = New Size(300, 200)
             Application.DoEvents()
             Raise("Timer1_Tick")
-            Assert.Equal({0, 0}, Hooks())
+            Assert.NotEqual(10000, Timer.Interval)
         End Using
     End Sub
 
