@@ -305,7 +305,7 @@ Public Class WinSleeperAppcontext
     Private Shared Function MouseHookProc(ByVal nCode As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As Integer
 
         If (nCode < 0) Then
-            Return (CallNextHookEx(hHookKeybord, nCode, wParam, lParam))
+            Return (CallNextHookEx(hHookMouse, nCode, wParam, lParam))
         End If
 
         ResetTimer()
