@@ -188,8 +188,7 @@ Public Class WinSleeperAppcontext
         ' suspending at once.
         Dim tmp As Boolean = Application.SetSuspendState(wsoptions.standbymode, False, False)
         If Not tmp Then
-            CaptureInput(True)
-            ResetTimer()
+            FormMsg1_SuspendEnd()
         End If
     End Sub
     Private Sub FormSettings1_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles FormSettings1.FormClosed
