@@ -150,7 +150,7 @@ Public Class WinSleeperAppcontext
             paused = True
         End If
     End Sub
-    Private Sub NotfiyIcon1_Click(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles NotifyIcon1.MouseDoubleClick
+    Private Sub NotifyIcon1_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles NotifyIcon1.MouseDoubleClick
         If e.Button = Windows.Forms.MouseButtons.Left Then
             ShowForm()
         End If

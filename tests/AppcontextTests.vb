@@ -135,11 +135,11 @@ Public Class AppcontextTests
     <Fact> Public Sub SettingsWindowStoresOnlyOnOK()
         context = New WinSleeperAppcontext
         ' A right double click opens nothing, the menu opens one window, a double click no other.
-        Invoke(context, "NotfiyIcon1_Click", Nothing, New MouseEventArgs(MouseButtons.Right, 2, 0, 0, 0))
+        Invoke(context, "NotifyIcon1_MouseDoubleClick", Nothing, New MouseEventArgs(MouseButtons.Right, 2, 0, 0, 0))
         Assert.Null(Field(context, "_FormSettings1"))
         Raise("MenuItem1_Click")
         Dim form As FormSettings = Field(context, "_FormSettings1")
-        Invoke(context, "NotfiyIcon1_Click", Nothing, New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0))
+        Invoke(context, "NotifyIcon1_MouseDoubleClick", Nothing, New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0))
         Assert.Same(form, Field(context, "_FormSettings1"))
 
         Field(form, "NumericUpDown1").Value = 3
