@@ -219,14 +219,14 @@ Public Class WinSleeperAppcontext
         ResetTimer()
     End Sub
     Private Function CheckProcesses() As Boolean
-        Dim processuff() As Process = Process.GetProcesses
+        Dim processlist() As Process = Process.GetProcesses
         Dim listsplit() As String
         ' Names are separated by '|' and compared exactly and case-sensitively with ProcessName,
         ' which carries no ".exe".
         listsplit = wsoptions.processes.Split("|")
-        For i = 0 To processuff.Length - 1
+        For i = 0 To processlist.Length - 1
             For j = 0 To listsplit.Length - 1
-                If processuff(i).ProcessName = listsplit(j) Then
+                If processlist(i).ProcessName = listsplit(j) Then
                     Return True
                 End If
             Next
