@@ -186,8 +186,7 @@ Public Class WinSleeperAppcontext
         Timer1.Enabled = False
         ' With force set to False, Windows sends a suspend request to applications instead of
         ' suspending at once.
-        Dim tmp As Boolean = Application.SetSuspendState(wsoptions.standbymode, False, False)
-        If Not tmp Then
+        If Not Application.SetSuspendState(wsoptions.standbymode, False, False) Then
             FormMsg1_SuspendEnd()
         End If
     End Sub
