@@ -80,7 +80,7 @@ Public Class WinSleeperAppcontext
                 ' counts.
                 hHookKeybord = SetWindowsHookEx(WH_KEYBOARD_LL, callbackKeyboard, Marshal.GetHINSTANCE(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0)), 0)
                 If hHookKeybord.Equals(0) Then
-                    MessageBox.Show("Keybord Hook Failed:" & Chr(13) + Chr(10) + hHookKeybord.ToString & Chr(13) + Chr(10) & Marshal.GetLastWin32Error(), "Fehler", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    MessageBox.Show("Keybord Hook Failed:" & vbCrLf & hHookKeybord.ToString & vbCrLf & Marshal.GetLastWin32Error(), "Fehler", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End If
             End If
 
@@ -88,7 +88,7 @@ Public Class WinSleeperAppcontext
                 callbackMouse = AddressOf MouseHookProc
                 hHookMouse = SetWindowsHookEx(WH_MOUSE_LL, callbackMouse, Marshal.GetHINSTANCE(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0)), 0)
                 If hHookMouse.Equals(0) Then
-                    MessageBox.Show("Mouse Hook Failed" & Chr(13) + Chr(10) + hHookMouse.ToString & Chr(13) + Chr(10) & Marshal.GetLastWin32Error(), "Fehler", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    MessageBox.Show("Mouse Hook Failed" & vbCrLf & hHookMouse.ToString & vbCrLf & Marshal.GetLastWin32Error(), "Fehler", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End If
             End If
         Else
